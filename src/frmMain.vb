@@ -90,7 +90,7 @@ Public Class frmMain
             If InStr(cmdLine, ".AVE") <> 0 Then
                 posizione = cmdLine.IndexOf(".AVE")
             Else
-                posizione = cmdLine.IndexOf(".tmp")
+                posizione = cmdLine.IndexOf(".TMP")
             End If
 
             If cmdLine.IndexOf("@LOCALE") > 0 Then
@@ -139,6 +139,7 @@ Public Class frmMain
                 formMessage = New frmMessage
                 formMessage.NomeFile = nomeFile
                 formMessage.ShowDialog()
+                End
             End If
 
 
@@ -154,8 +155,8 @@ Public Class frmMain
                         Select Case ss
                             Case "@PERC="
                                 percorso = readLine.Substring(6)
-                                If percorso.EndsWith("\") = False Then
-                                    percorso = percorso & "\"
+                                If percorso.EndsWith(Path.DirectorySeparatorChar) = False Then
+                                    percorso = percorso & Path.DirectorySeparatorChar
                                 End If
 
                                 If Directory.Exists(percorso) = False Then
@@ -172,7 +173,7 @@ Public Class frmMain
                                 microsoftText = True
 
                             Case "@DATA="
-                                percorso = percorso & readLine.Substring(6) & "\"
+                                percorso = percorso & readLine.Substring(6) & Path.DirectorySeparatorChar
                                 If Directory.Exists(percorso) = False Then
                                     Directory.CreateDirectory(percorso)
                                 End If

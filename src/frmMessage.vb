@@ -67,7 +67,7 @@ Public Class frmMessage
     ' ------------------------------------------------- 
     ' Alla chiusura del form termina l'applicazione
 
-    Private Sub frmMessage_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmMessage_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         _routineCorrente = Me.Name & " - Form_Unload"
         ' Closing the form ends the whole program.
         Application.Exit()
