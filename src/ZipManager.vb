@@ -77,26 +77,29 @@ Public Class ZipManager
             If Not password = "" Then _ZipFile.Password = password
 
             Dim nbElem As Integer = CInt(_ZipFile.Count)
-            For Each zEntry As Zip.ZipEntry In _ZipFile
-                If risaleCartella(zEntry.Name) Then Continue For
-                Dim filename As String = Path.GetFileName(zEntry.Name)
-                Dim pathFile As String = Path.GetDirectoryName(zEntry.Name)
+            Try
+                For Each zEntry As Zip.ZipEntry In _ZipFile
+                    If risaleCartella(zEntry.Name) Then Continue For
+                    Dim filename As String = Path.GetFileName(zEntry.Name)
+                    Dim pathFile As String = Path.GetDirectoryName(zEntry.Name)
 
-                ' Folder entries have no file name and are skipped; their folders are created when
-                ' a file inside them is written.
-                If filename <> "" Then
-                    If pathFile <> "" Then
-                        If Not Directory.Exists(destPath & pathFile) Then Directory.CreateDirectory(destPath & pathFile)
-                        pathFile = pathFile & "\"
-                    Else
-                        pathFile = pathFile & "\"
+                    ' Folder entries have no file name and are skipped; their folders are created when
+                    ' a file inside them is written.
+                    If filename <> "" Then
+                        If pathFile <> "" Then
+                            If Not Directory.Exists(destPath & pathFile) Then Directory.CreateDirectory(destPath & pathFile)
+                            pathFile = pathFile & "\"
+                        Else
+                            pathFile = pathFile & "\"
+                        End If
+                        saveFile(_ZipFile.GetInputStream(zEntry), destPath & pathFile & filename)
                     End If
-                    saveFile(_ZipFile.GetInputStream(zEntry), destPath & pathFile & filename)
-                End If
 
-            Next
+                Next
 
-            _ZipFile.Close()
+            Finally
+                _ZipFile.Close()
+            End Try
 
             Return nbElem
         End If

@@ -86,6 +86,7 @@ Public Class frmMain
                 cmdLine = cmdLine & Environment.GetCommandLineArgs(i) & " "
             Next
             cmdLine = cmdLine.Trim
+            Dim cmdLineOriginale As String = cmdLine
             cmdLine = cmdLine.ToUpper
             If InStr(cmdLine, ".AVE") <> 0 Then
                 posizione = cmdLine.IndexOf(".AVE")
@@ -116,7 +117,7 @@ Public Class frmMain
 
             ElseIf posizione > 0 Then
 
-                password = Mid(cmdLine, posizione + 6)
+                password = Mid(cmdLineOriginale, posizione + 6)
                 nomeFile = Mid(cmdLine, 1, posizione + 4)
 
             Else
@@ -125,15 +126,17 @@ Public Class frmMain
             '
             ' Controllo se il file specificato sia una locale
             '
-            Using s2 As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(nomeFile)
-                Do While s2.EndOfStream = False
-                    readLine = s2.ReadLine()
-                    If (readLine = "@AVES=LOCALE") Or (readLine = "@AVES=LOCALENC") Then
-                        stamoImportando = True
-                        Exit Do
-                    End If
-                Loop
-            End Using
+            If nomeFile <> "" Then
+                Using s2 As IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(nomeFile)
+                    Do While s2.EndOfStream = False
+                        readLine = s2.ReadLine()
+                        If (readLine = "@AVES=LOCALE") Or (readLine = "@AVES=LOCALENC") Then
+                            stamoImportando = True
+                            Exit Do
+                        End If
+                    Loop
+                End Using
+            End If
 
             If stamoImportando = True Then
                 formMessage = New frmMessage
@@ -332,6 +335,7 @@ Public Class frmMain
                     soloCopia = Trim(Mid(tokenRandom, 7))
             End Select
         Loop
+        s2.Close()
 
         If soloCopia = "" Then
             MessageBox.Show("Nessun file da copiare.", m_titoloFinestre)
@@ -413,7 +417,8 @@ Public Class frmMain
         Finally
 
             If Not (app Is Nothing) Then
-                app.ActiveWorkbook.Close(False)
+                If Not (app.ActiveWorkbook Is Nothing) Then app.ActiveWorkbook.Close(False)
+                app.Quit()
             End If
             app = Nothing
 

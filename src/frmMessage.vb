@@ -123,7 +123,7 @@ InizioCiclo:
         Loop
 
 ErroreTrappato:
-        If Err.Number = 521 Then
+        If Err.Number = 521 OrElse TypeOf Err.GetException() Is System.Runtime.InteropServices.ExternalException Then
             ' Errore legato al BlockingError della ClipBoard
             Application.DoEvents()
             System.Threading.Thread.Sleep(500)

@@ -35,6 +35,20 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ArchivesWithTheCommandLinePasswordAsGiven()
+        Dim doc As String = Document()
+        Dim program = Start(folder, "REQ.AVE Segreto", "@PERC=ARCH", "@AUTO=" & doc)
+
+        Assert.True(Ended(program))
+        Assert.Equal(File.ReadAllBytes(doc), Unzipped(Path.Combine(folder, "ARCH", "REQ.zip"), program, "Segreto"))
+    End Sub
+
+    <Fact>
+    Public Sub EndsWhenTheCommandLineNamesNoRequest()
+        Assert.True(Ended(Start(folder, "NOTA.TXT X")))
+    End Sub
+
+    <Fact>
     Public Sub ArchivesATmpRequestLikeAnAveOne()
         Dim doc As String = Document()
         Dim program = Start(folder, "REQ.TMP X", "@PERC=ARCH", "@NOME=" & NAME, "@AUTO=" & doc)

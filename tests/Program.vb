@@ -38,12 +38,12 @@ Module Program
 
     ' The one file in the zip, once the zip can be read; then ends the program, which may be
     ' showing its message.
-    Function Unzipped(ByVal zip As String, ByVal program As Process) As Byte()
+    Function Unzipped(ByVal zip As String, ByVal program As Process, Optional ByVal zipPassword As String = PASSWORD) As Byte()
         Dim dest As String = NewFolder() & Path.DirectorySeparatorChar
         Try
             For i As Integer = 1 To 300
                 Try
-                    If File.Exists(zip) AndAlso ZipManager.Unzip(zip, dest, PASSWORD) = 1 Then
+                    If File.Exists(zip) AndAlso ZipManager.Unzip(zip, dest, zipPassword) = 1 Then
                         Return File.ReadAllBytes(Directory.GetFiles(dest)(0))
                     End If
                 Catch ex As Exception

@@ -10,6 +10,11 @@ Public Class Application
 
     Public Property ActiveWorkbook As Workbook
 
+    ' Ends the application; a workbook still open is closed unsaved.
+    Public Sub Quit()
+        ActiveWorkbook = Nothing
+    End Sub
+
 End Class
 
 Public Class Workbooks
