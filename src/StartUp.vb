@@ -1,10 +1,10 @@
 Module StartUp
 
     Public Sub Main()
-        Dim frmMainModule As New frmMain()
-        frmMainModule.Visible = False
+        Dim formMain As New frmMain()
+        formMain.Visible = False
         ' Runs the message loop on this form until the program exits.
-        Application.Run(frmMainModule)
+        Application.Run(formMain)
     End Sub
 
 End Module

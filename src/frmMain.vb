@@ -39,11 +39,11 @@ Public Class frmMain
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim nc As New System.Reflection.AssemblyName(System.Reflection.Assembly.GetExecutingAssembly().GetName().FullName)
-        Dim microsoftText As Boolean
-        Dim microsoftImage As Integer
-        Dim globalCopia As Boolean = False
+        Dim testoInRichiesta As Boolean
+        Dim immagine As Integer
+        Dim fileAutomatico As Boolean = False
         Dim testo As Integer
-        Dim deleteImage As Boolean = False
+        Dim importaDati As Boolean = False
         Dim i As Integer
         Dim cmdLine As String
         Dim conta As Integer
@@ -63,12 +63,12 @@ Public Class frmMain
         Dim stamoImportando As Boolean
         Dim ss As String
         Dim formMessage As frmMessage
-        Dim rownumValue As Integer
-        Dim tokenRandom As String = ""
+        Dim fileCopiato As Integer
+        Dim testoRichiesta As String = ""
         Dim saveat As String
         Dim readLine As String = ""
         Dim imageToSave As System.Drawing.Image
-        Dim directoryFileName As String
+        Dim messaggio As String
         Dim e1 As Exception
 
 
@@ -171,9 +171,9 @@ Public Class frmMain
                             Case "@AUTO="
                                 destFile = readLine.Substring(6)
                                 Clipboard.Clear()
-                                globalCopia = True
+                                fileAutomatico = True
                             Case "@TESTO"
-                                microsoftText = True
+                                testoInRichiesta = True
 
                             Case "@DATA="
                                 percorso = percorso & readLine.Substring(6) & Path.DirectorySeparatorChar
@@ -182,21 +182,21 @@ Public Class frmMain
                                 End If
 
                             Case "@IMPOR"
-                                deleteImage = True
+                                importaDati = True
 
                             Case Else
-                                If microsoftText = True Then
-                                    tokenRandom = tokenRandom & readLine & vbLf
+                                If testoInRichiesta = True Then
+                                    testoRichiesta = testoRichiesta & readLine & vbLf
                                 End If
                         End Select
 
                     Loop
                 End Using
-                If microsoftText Then
+                If testoInRichiesta Then
                     destFile = DG_GetTempPath() & nomeFile & ".TXT"
 
                     Using writeFile As System.IO.StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(destFile, False)
-                        writeFile.Write(tokenRandom)
+                        writeFile.Write(testoRichiesta)
                     End Using
                 End If
 
@@ -217,21 +217,21 @@ Public Class frmMain
                     conta = 1
                 End If
 
-                If (globalCopia = False) Then
+                If (fileAutomatico = False) Then
                     For xx = 1 To conta
                         Try
                             f = clipManager.GetClipboard()
 
                             If f = 1 Then
                                 'copia distrugun file
-                                rownumValue = 1
+                                fileCopiato = 1
                                 Thread.Sleep(200)
                                 Application.DoEvents()
                                 Exit For
                             End If
                         Catch
                             f = 0
-                            rownumValue = 0
+                            fileCopiato = 0
                         End Try
 
 
@@ -256,7 +256,7 @@ Public Class frmMain
                                 End If
 
                                 imageToSave.Save(DG_GetTempPath() & nomeFile & ".BMP")
-                                microsoftImage = 1
+                                immagine = 1
                                 destFile = DG_GetTempPath() & nomeFile & ".BMP"
                                 Exit For
                             End If
@@ -274,22 +274,22 @@ Public Class frmMain
                     End If
                     ZipManager.ZipFile(destFile, saveat, password.Trim)
 
-                    directoryFileName = "Documento archiviato:" & vbCrLf
+                    messaggio = "Documento archiviato:" & vbCrLf
 
-                    If rownumValue > 0 Then
-                        directoryFileName = directoryFileName & "FILE: " & originalFileName
+                    If fileCopiato > 0 Then
+                        messaggio = messaggio & "FILE: " & originalFileName
                     End If
 
-                    If microsoftImage > 0 Then
-                        directoryFileName = directoryFileName & "IMMAGINE"
+                    If immagine > 0 Then
+                        messaggio = messaggio & "IMMAGINE"
                     End If
 
                     If testo > 0 Then
-                        directoryFileName = directoryFileName & "TESTO"
+                        messaggio = messaggio & "TESTO"
                     End If
 
-                    If Not globalCopia Then
-                        directoryFileName = MsgBox(directoryFileName, MsgBoxStyle.Information)
+                    If Not fileAutomatico Then
+                        messaggio = MsgBox(messaggio, MsgBoxStyle.Information)
                     End If
                     Clipboard.Clear()
 
@@ -297,11 +297,11 @@ Public Class frmMain
                         Clipboard.SetText("@AVES=ARCHIVIA")
                     End If
 
-                    If deleteImage Then
+                    If importaDati Then
                         importaXLS(destFile)
                     End If
 
-                    If (globalCopia = False) Then
+                    If (fileAutomatico = False) Then
                         If File.Exists(destFile) Then
                             File.Delete(destFile)
                         End If
@@ -317,7 +317,7 @@ Public Class frmMain
 
     Private Sub CopiaFile(ByVal NameFileToRead As String)
         Dim s2 As IO.StreamReader
-        Dim tokenRandom As String = ""
+        Dim riga As String = ""
         Dim int As Integer
         Dim f As Integer
 
@@ -328,11 +328,11 @@ Public Class frmMain
         s2 = New System.IO.StreamReader(NameFileToRead)
 
         Do While s2.EndOfStream = False
-            tokenRandom = s2.ReadLine()
+            riga = s2.ReadLine()
 
-            Select Case Mid(tokenRandom, 1, 5)
+            Select Case Mid(riga, 1, 5)
                 Case "@COPI"
-                    soloCopia = Trim(Mid(tokenRandom, 7))
+                    soloCopia = Trim(Mid(riga, 7))
             End Select
         Loop
         s2.Close()
@@ -430,30 +430,30 @@ Public Class frmMain
         ' *                                                   VARIABILI LOCALI
         ' **********************************************************************************
 
-        Dim num As Object
-        Dim num2 As Object
-        Dim decrypted As String
+        Dim indice As Object
+        Dim spostamento As Object
+        Dim chiave As String
 
-        decrypted = ""
+        chiave = ""
 
-        For num = 1 To 15
+        For indice = 1 To 15
 
-            num2 = 5
-            Select Case num
+            spostamento = 5
+            Select Case indice
                 Case 3, 4, 8, 11
-                    num2 = -4
+                    spostamento = -4
                 Case 2, 5, 10, 12, 13
-                    num2 = 15
+                    spostamento = 15
                 Case 1, 6, 7, 9, 14, 15
-                    num2 = 34
+                    spostamento = 34
             End Select
 
-            If (Mid(file, num, 1) <> " ") Then
-                decrypted = decrypted & Chr(Asc(UCase(Mid(file, num, 1))) + num2)
+            If (Mid(file, indice, 1) <> " ") Then
+                chiave = chiave & Chr(Asc(UCase(Mid(file, indice, 1))) + spostamento)
             End If
-        Next num
+        Next indice
 
-        Return decrypted
+        Return chiave
 
     End Function
 

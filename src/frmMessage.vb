@@ -6,8 +6,8 @@ Public Class frmMessage
 
     Private _routineCorrente As String
     Private _nomeFile As String      ' nome del file temporaneo da aprire 
-    Private _strTemp1 As String
-    Private _strTemp2 As String
+    Private _rigaLetta As String
+    Private _testoClipboard As String
 
 
     Public Property NomeFile() As String
@@ -38,29 +38,29 @@ Public Class frmMessage
         stRead = My.Computer.FileSystem.OpenTextFileReader(NomeFile)
         Using stRead
             Do While Not stRead.EndOfStream
-                _strTemp1 = stRead.ReadLine()
+                _rigaLetta = stRead.ReadLine()
                 indiceRiga += 1
                 ' The tags are added when the second line is read, so they land after the first
                 ' line; a one-line file gets no tags.
                 If indiceRiga = 2 Then         ' inserisce due linee dopo la prima
-                    _strTemp2 &= "@AVES=ARCHIV" & vbCrLf
-                    _strTemp2 &= utlVersione & vbCrLf
-                    _strTemp2 &= RTrim(_strTemp1) & vbCrLf
+                    _testoClipboard &= "@AVES=ARCHIV" & vbCrLf
+                    _testoClipboard &= utlVersione & vbCrLf
+                    _testoClipboard &= RTrim(_rigaLetta) & vbCrLf
                 Else
                     ' Trailing spaces are cut before comparing, so "@AVES=? " also matches. The
                     ' second line is never rewritten.
-                    If (RTrim(_strTemp1) = "@AVES=?") Then
-                        _strTemp1 = "@AVES=LOCALENC"
+                    If (RTrim(_rigaLetta) = "@AVES=?") Then
+                        _rigaLetta = "@AVES=LOCALENC"
                     End If
-                    _strTemp2 &= RTrim(_strTemp1) & vbCrLf
+                    _testoClipboard &= RTrim(_rigaLetta) & vbCrLf
                 End If
             Loop
         End Using
         
         ' elimina l'ultimo vbcrlf e sostituisce @NOME che non è un parametro ammesso in report
-        _strTemp2 = Replace(_strTemp2, "@NOME", "@NOMD")
+        _testoClipboard = Replace(_testoClipboard, "@NOME", "@NOMD")
         ' An empty file leaves the text empty, so the length here is -2 and Mid throws.
-        _strTemp2 = Mid(_strTemp2, 1, Len(_strTemp2) - 2)    
+        _testoClipboard = Mid(_testoClipboard, 1, Len(_testoClipboard) - 2)    
         Timer1.Enabled = True
     End Sub
 
@@ -86,7 +86,7 @@ Public Class frmMessage
         Timer1.Enabled = False
         Application.DoEvents()
         ' inizializza la clipBoard
-        Clipboard.SetText(_strTemp2)
+        Clipboard.SetText(_testoClipboard)
         On Error GoTo ErroreTrappato
 
         nTentativi = 0
