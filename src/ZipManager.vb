@@ -127,8 +127,6 @@ Public Class ZipManager
 
         Dim _ZipFile As Zip.ZipFile = Zip.ZipFile.Create(pathZipFile)
 
-        Dim Ent As New Zip.ZipEntry(Path.GetFileName(pathInputFile))
-
         If Not password = "" Then _ZipFile.Password = password
 
         _ZipFile.BeginUpdate()

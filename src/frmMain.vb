@@ -69,7 +69,6 @@ Public Class frmMain
         Dim readLine As String = ""
         Dim imageToSave As System.Drawing.Image
         Dim messaggio As String
-        Dim e1 As Exception
 
 
         Try
@@ -289,7 +288,7 @@ Public Class frmMain
                     End If
 
                     If Not fileAutomatico Then
-                        messaggio = MsgBox(messaggio, MsgBoxStyle.Information)
+                        MsgBox(messaggio, MsgBoxStyle.Information)
                     End If
                     Clipboard.Clear()
 
@@ -310,7 +309,7 @@ Public Class frmMain
             End If
 
             Me.Close()
-        Catch e1
+        Catch e1 As Exception
             MessageBox.Show("Errore non specificato durante l'operazione di copia" & vbCrLf & e1.Message, Me.m_titoloFinestre, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -430,8 +429,8 @@ Public Class frmMain
         ' *                                                   VARIABILI LOCALI
         ' **********************************************************************************
 
-        Dim indice As Object
-        Dim spostamento As Object
+        Dim indice As Integer
+        Dim spostamento As Integer
         Dim chiave As String
 
         chiave = ""
