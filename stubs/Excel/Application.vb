@@ -36,8 +36,8 @@ End Class
 
 Public Class Workbook
 
-    ' Excel's tab-delimited text format.
-    Private Const xlText As Integer = 20
+    ' The format number importaXLS passes for tab-delimited text.
+    Private Const tabDelimitedText As Integer = 20
 
     Private ReadOnly _application As Application
     Private ReadOnly _filename As String
@@ -49,7 +49,7 @@ Public Class Workbook
 
     ' Writes the rows of the CSV workbook with tab-separated fields; the only format kept is text.
     Public Sub SaveAs(ByVal filename As String, ByVal fileFormat As Integer)
-        If fileFormat <> xlText Then Throw New NotSupportedException("Formato non gestito: " & fileFormat)
+        If fileFormat <> tabDelimitedText Then Throw New NotSupportedException("Formato non gestito: " & fileFormat)
         Using parser As New TextFieldParser(_filename), writer As New StreamWriter(filename, False)
             parser.SetDelimiters(",")
             Do While Not parser.EndOfData
